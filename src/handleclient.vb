@@ -10,7 +10,8 @@ Public Class handleClient
     Dim PiConnectDataSet As New DataSet
     Dim ChargeItProDataSet As New DataSet
     Dim iLoop As Integer
-    Const PIURL As String = "https://pipay.io/"
+    ReadOnly PIURL As String = System.Configuration.ConfigurationManager.AppSettings("PIURL")
+    Const DQ As String = """"
 
     Function ProcessClient(ByVal MsgStr As String, ByVal LogStatus As Boolean) As String
         Dim AppConfig As New SolnoRen.AppConfig
@@ -889,7 +890,7 @@ Public Class handleClient
             AccountNum = GetJSONResult(ResponseStr, "AccountNum")
             If AccountNum.Length = 4 Then AccountNum = "XXXXXXXXXXXX" + AccountNum
             ExpirationDate = GetJSONResult(ResponseStr, "ExpirationDate")
-            ExpirationDate = Mid(ExpirationDate, 1, 2) + Mid(ExpirationDate, Len(ExpirationDate) - 1, 2)
+            ExpirationDate = Mid(ExpirationDate, 1, 2) + Right(ExpirationDate, 2)
             CardHolder = GetJSONResult(ResponseStr, "CardHolder")
             CardType = GetJSONResult(ResponseStr, "CardType")
         Catch ex As Exception
