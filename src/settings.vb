@@ -3,28 +3,28 @@
 ''' opening reads what is saved now; only OK writes it back.
 ''' </summary>
 Public Class settings
-    Dim PPIDataSet As DataSet
-    Dim PiConnectDataSet As DataSet
-    Dim ChargeItProDataSet As DataSet
+    Dim PPIDataSet As New DataSet
+    Dim PiConnectDataSet As New DataSet
+    Dim ChargeItProDataSet As New DataSet
 
-    Private Sub settings_VisibleChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.VisibleChanged
-        If Visible = False Then Exit Sub
-
+    Private Sub settings_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim Config As New AppConfig
         Config.GetSettings()
         comboGateway.SelectedItem = Config.GetPaymentGateway()
         textPort.Text = Config.GetPortnumber()
         checkLog.Checked = frmMain.GetLogStatus()
 
-        PPIDataSet = New DataSet
-        PiConnectDataSet = New DataSet
-        ChargeItProDataSet = New DataSet
         Config.GetPPIDataSet(PPIDataSet)
         Config.GetPiConnectDataSet(PiConnectDataSet)
         Config.GetChargeItProDataSet(ChargeItProDataSet)
         ShowTable(gridPPI, PPIDataSet)
         ShowTable(gridPiConnect, PiConnectDataSet)
         ShowTable(gridChargeItPro, ChargeItProDataSet)
+    End Sub
+
+    Private Sub settings_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles MyBase.FormClosed
+        ' ShowDialog only hides the form; disposed, the next opening is a new form that loads anew.
+        Dispose()
     End Sub
 
     Private Sub ShowTable(ByVal Grid As DataGridView, ByVal Data As DataSet)
