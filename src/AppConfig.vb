@@ -39,9 +39,9 @@ Public Class AppConfig
                 myconfigdata = sr.ReadLine()
                 ' InStr is 1-based and splits at the first "=", so a value may itself contain "=".
                 ' For "Portnumber=9600", position is 11, the key is chars 1-10 and the value
-                ' starts at 12. Every line must contain "=": with position 0, Mid gets a length of
-                ' -1 and throws.
+                ' starts at 12. A line without "=", such as a blank one, is passed over.
                 position = InStr(myconfigdata, "=")
+                If position = 0 Then Continue Do
                 SettingKey = Mid(myconfigdata, 1, position - 1)
                 ' Asking Mid for the full line length just returns the rest of the line, however
                 ' long.
@@ -156,13 +156,14 @@ Public Class AppConfig
         End If
 
         ' Open file
-        Dim PPIDataFilestream As New FileStream(PPIXMLFile, FileMode.Open)
+        Using PPIDataFilestream As New FileStream(PPIXMLFile, FileMode.Open)
 
-        ' Read XML into dataset
-        PPIDataSet.ReadXml(PPIDataFilestream)
+            ' Read XML into dataset
+            PPIDataSet.ReadXml(PPIDataFilestream)
 
-        ' Close file
-        PPIDataFilestream.Close()
+            ' Close file
+            PPIDataFilestream.Close()
+        End Using
     End Sub
 
     ''' <summary>
@@ -196,13 +197,14 @@ Public Class AppConfig
         End If
 
         ' Open file
-        Dim DataFilestream As New FileStream(xmlfile, FileMode.Open)
+        Using DataFilestream As New FileStream(xmlfile, FileMode.Open)
 
-        ' Read XML into dataset
-        ChargeItProDataSet.ReadXml(DataFilestream)
+            ' Read XML into dataset
+            ChargeItProDataSet.ReadXml(DataFilestream)
 
-        ' Close file
-        DataFilestream.Close()
+            ' Close file
+            DataFilestream.Close()
+        End Using
     End Sub
 
     ''' <summary>
@@ -238,13 +240,14 @@ Public Class AppConfig
         End If
 
         ' Open file
-        Dim DataFilestream As New FileStream(xmlfile, FileMode.Open)
+        Using DataFilestream As New FileStream(xmlfile, FileMode.Open)
 
-        ' Read XML into dataset
-        PiConnectDataSet.ReadXml(DataFilestream)
+            ' Read XML into dataset
+            PiConnectDataSet.ReadXml(DataFilestream)
 
-        ' Close file
-        DataFilestream.Close()
+            ' Close file
+            DataFilestream.Close()
+        End Using
     End Sub
 
     ''' <summary>

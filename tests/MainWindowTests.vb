@@ -15,6 +15,8 @@ Public Class MainWindowTests
     <Fact>
     Public Sub TcpClientsInTurnGetTheirReplies()
         UseGateway("Open Edge PayMover")
+        ' A hand edit left a blank line at the end.
+        File.AppendAllText(BaseDir & "SolnoRen.ini", vbLf)
         Dim Main As frmMain = ShowMain("Server Started")
         Try
             Assert.Equal("no~~~~", SendTcp("EMV"))
