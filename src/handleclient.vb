@@ -432,7 +432,7 @@ Public Class handleClient
                 ResultStr = ResultStr + OrderID + "~"
                 ResultStr = ResultStr + AVSResult + "~"
                 ResultStr = ResultStr + CVVResult
-                WriteLog(MessageStr, ResultStr + ":" + ResultMsg)
+                If LogStatus = True Then WriteLog(MessageStr, ResultStr + ":" + ResultMsg)
 
             Catch ex As Exception
                 ResultCode = "cancelled"
@@ -651,7 +651,8 @@ Public Class handleClient
                         AVSResult = GetJSONResult(JSONResult, "AvsResponse")
                         CVVResult = ""
                         PayerIdentifier = GetJSONResult(JSONResult, "Token")
-                        WriteLog(JSONRequest, JSONResult)
+                        ' The log shows the card number's last four digits and no CVV.
+                        WriteLog(Replace(Replace(JSONRequest, AccountNumber, "XXXXXXXXXXXX" + Right(AccountNumber, 4)), DQ + "cvv" + DQ + ":" + DQ + BankCode, DQ + "cvv" + DQ + ":" + DQ), JSONResult)
                     Else
 
                         JSONResult = SendJSONRequest(PIURL + "hpf/ptkrequest.php", JSONRequest)
@@ -821,7 +822,7 @@ Public Class handleClient
                 CVVResult = ""
 
                 If Len(RefNumber) > 16 Then RefNumber = RefNumber.Substring(0, 16)
-                WriteLog(JSONRequest, JSONResult)
+                If LogStatus = True Then WriteLog(JSONRequest, JSONResult)
                 ResultStr = ResultCode + "~"
                 ResultStr = ResultStr + RefNumber + "~"
                 ResultStr = ResultStr + OrderID + "~"
@@ -1342,15 +1343,17 @@ Public Class handleClient
                 ResultStr = ResultStr + OrderID + "~"
                 ResultStr = ResultStr + AVSResult + "~"
                 ResultStr = ResultStr + CVVResult
-                Using w As StreamWriter = File.AppendText(AppDomain.CurrentDomain.BaseDirectory + "SolnoRen.log")
-                    Dim CurrentDateTime As Date = DateTime.Now
-                    Dim DateString As String
-                    DateString = CurrentDateTime.ToString("G")
-                    w.WriteLine(DateString + ": " + MessageStr)
-                    w.WriteLine(DateString + ": " + ResultStr + ":" + ResultMsg)
-                    w.Flush()
-                    w.Close()
-                End Using
+                If LogStatus = True Then
+                    Using w As StreamWriter = File.AppendText(AppDomain.CurrentDomain.BaseDirectory + "SolnoRen.log")
+                        Dim CurrentDateTime As Date = DateTime.Now
+                        Dim DateString As String
+                        DateString = CurrentDateTime.ToString("G")
+                        w.WriteLine(DateString + ": " + MessageStr)
+                        w.WriteLine(DateString + ": " + ResultStr + ":" + ResultMsg)
+                        w.Flush()
+                        w.Close()
+                    End Using
+                End If
             Catch ex As Exception
                 ResultCode = "cancelled"
                 RefNumber = ""

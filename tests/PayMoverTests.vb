@@ -35,22 +35,20 @@ Public Class PayMoverTests
     Public Sub ChargeItProAnswersLikePayMover()
         UseGateway("ChargeItPro")
         Assert.Equal("yes~~~~", Request("EMV"))
-        Assert.Equal("approved~AP10001~10001~Y~M", Request(Sale, True))
+        Assert.Equal("approved~10001~10001~~", Request(AchDebit))
+        Assert.False(File.Exists(BaseDir & "SolnoRen.log"))
+        Assert.Equal("approved~AP10002~10002~Y~M", Request(Sale, True))
         Assert.Contains(Sale, File.ReadAllText(BaseDir & "SolnoRen.log"))
-        Assert.Equal("approved~10002~10002~~", Request(AchDebit))
     End Sub
 
     <Fact>
     Public Sub LogsAndErrors()
         UseGateway("Open Edge PayMover")
         Request(Sale, False)
+        Request(AchDebit, False)
         Assert.False(File.Exists(BaseDir & "SolnoRen.log"))
         Request(Sale, True)
         Assert.Contains(Sale, File.ReadAllText(BaseDir & "SolnoRen.log"))
-
-        ' An ACH transaction is written whatever the setting.
-        Request(AchDebit, False)
-        Assert.Contains(AchDebit, File.ReadAllText(BaseDir & "SolnoRen.log"))
 
         ' Swiped track data with imported card data that lacks its fields throws.
         Assert.Equal("cancelled~~error~", Request("VISA~~1228~1~~12.50~~;4111=2812?~~~~~~~~1|2"))

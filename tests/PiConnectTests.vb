@@ -21,6 +21,8 @@ Public Class PiConnectTests
     <Fact>
     Public Sub CardSaleAndReturn()
         Assert.Matches("^approved~PI10001~\d+~Y~~4111111111111111$", Request(Sale))
+        ' The log shows the card's last four digits and no CVV.
+        Assert.Contains("""token"":""XXXXXXXXXXXX1111"",""expirationdate"":""122028"",""cvv"":""""", File.ReadAllText(BaseDir & "SolnoRen.log"))
         Assert.Matches(PtkAnswer, Request(Sale.Replace("4111111111111111", "")))
         Assert.Contains("<TransID>10002</TransID>", File.ReadAllText(BaseDir & "PiConnectSettings.xml"))
         Assert.Matches("^approved~PI10003~\d+~N~~4111111111111111$", Request("VISA~4111111111111111~1228~2~~5.00~~~~~~~~~~"))
@@ -38,6 +40,7 @@ Public Class PiConnectTests
     Public Sub Ach()
         Assert.Matches("^approved~ACH10001~\d+~~$", Request("VISA~12345678~Y~21~~25.00~~021000021~~1 Main~John Smith~~~C~~"))
         Assert.Equal("not approved~~~~", Request("VISA~12345678~Y~22~~25.00~~~~1 Main~John Smith~~~C~~"))
+        Assert.False(File.Exists(BaseDir & "SolnoRen.log"))
     End Sub
 
     <Fact>
