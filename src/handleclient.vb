@@ -141,7 +141,7 @@ Public Class handleClient
             ReferenceNo = ""
         End If
         ' If extracted field is longer than 8 digits, shorten it to 8
-        If ReferenceNo.Length > 8 Then ReferenceNo = ReferenceNo.Substring(1, 8)
+        If ReferenceNo.Length > 8 Then ReferenceNo = ReferenceNo.Substring(0, 8)
 
         If ImportCardData.Length > 0 Then [ParamArray] = ImportCardData.Split("|"c)
         ' Process Payment Innovators PayMover Transactions
@@ -366,7 +366,7 @@ Public Class handleClient
                     FirstName = InStr(LastName, " ")
                     If FirstName > 0 Then
                         oRequest.setBillFirstName(Mid(LastName, 1, FirstName - 1))
-                        oRequest.setBillLastName(Mid(LastName, FirstName, LastName.Length))
+                        oRequest.setBillLastName(Mid(LastName, FirstName + 1, LastName.Length))
                     Else
                         oRequest.setBillLastName(LastName)
                     End If
@@ -515,7 +515,7 @@ Public Class handleClient
             ReferenceNo = ""
         End If
         ' If extracted field is longer than 8 digits, shorten it to 8
-        If ReferenceNo.Length > 8 Then ReferenceNo = ReferenceNo.Substring(1, 8)
+        If ReferenceNo.Length > 8 Then ReferenceNo = ReferenceNo.Substring(0, 8)
 
         If ImportCardData.Length > 0 Then [ParamArray] = ImportCardData.Split("|"c)
         ConfirmationNumber = TrimField(ConfirmationNumber)
@@ -798,7 +798,7 @@ Public Class handleClient
                 FirstName = InStr(LastName, " ")
                 If FirstName > 0 Then
                     JSONRequest = JSONRequest + DQ + "firstname" + DQ + ":" + DQ + Mid(LastName, 1, FirstName - 1) + DQ + ","
-                    JSONRequest = JSONRequest + DQ + "lastname" + DQ + ":" + DQ + Mid(LastName, FirstName, LastName.Length) + DQ + ","
+                    JSONRequest = JSONRequest + DQ + "lastname" + DQ + ":" + DQ + Mid(LastName, FirstName + 1, LastName.Length) + DQ + ","
                 Else
                     JSONRequest = JSONRequest + DQ + "lastname" + DQ + ":" + DQ + LastName + DQ + ","
                 End If
@@ -943,6 +943,8 @@ Public Class handleClient
         postresponse = postReq.GetResponse()
         Dim postreqreader As StreamReader = New StreamReader(postresponse.GetResponseStream())
         SendJSONRequest = postreqreader.ReadToEnd
+        postreqreader.Close()
+        postresponse.Close()
     End Function
 
     Function SendJSONGet(ByVal URL As String) As String
@@ -957,6 +959,8 @@ Public Class handleClient
         postresponse = postReq.GetResponse()
         Dim postreqreader As StreamReader = New StreamReader(postresponse.GetResponseStream())
         SendJSONGet = postreqreader.ReadToEnd
+        postreqreader.Close()
+        postresponse.Close()
     End Function
 
 
@@ -1041,7 +1045,7 @@ Public Class handleClient
             ReferenceNo = ""
         End If
         ' If extracted field is longer than 8 digits, shorten it to 8
-        If ReferenceNo.Length > 8 Then ReferenceNo = ReferenceNo.Substring(1, 8)
+        If ReferenceNo.Length > 8 Then ReferenceNo = ReferenceNo.Substring(0, 8)
 
         If ImportCardData.Length > 0 Then [ParamArray] = ImportCardData.Split("|"c)
 
@@ -1277,7 +1281,7 @@ Public Class handleClient
                     FirstName = InStr(LastName, " ")
                     If FirstName > 0 Then
                         oRequest.setBillFirstName(Mid(LastName, 1, FirstName - 1))
-                        oRequest.setBillLastName(Mid(LastName, FirstName, LastName.Length))
+                        oRequest.setBillLastName(Mid(LastName, FirstName + 1, LastName.Length))
                     Else
                         oRequest.setBillLastName(LastName)
                     End If
