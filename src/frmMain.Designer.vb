@@ -28,7 +28,7 @@ Partial Class frmMain
         Me.FileToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.SettingsToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.OnLineManualToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
-        Me.AbouyToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
+        Me.AboutToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.ExitToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.buttonStart = New System.Windows.Forms.Button()
         Me.buttonStop = New System.Windows.Forms.Button()
@@ -48,7 +48,7 @@ Partial Class frmMain
         '
         'FileToolStripMenuItem
         '
-        Me.FileToolStripMenuItem.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.SettingsToolStripMenuItem, Me.OnLineManualToolStripMenuItem, Me.AbouyToolStripMenuItem, Me.ExitToolStripMenuItem})
+        Me.FileToolStripMenuItem.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.SettingsToolStripMenuItem, Me.OnLineManualToolStripMenuItem, Me.AboutToolStripMenuItem, Me.ExitToolStripMenuItem})
         Me.FileToolStripMenuItem.Name = "FileToolStripMenuItem"
         Me.FileToolStripMenuItem.Size = New System.Drawing.Size(37, 20)
         Me.FileToolStripMenuItem.Text = "&File"
@@ -65,11 +65,11 @@ Partial Class frmMain
         Me.OnLineManualToolStripMenuItem.Size = New System.Drawing.Size(160, 22)
         Me.OnLineManualToolStripMenuItem.Text = "On-Line &Manual"
         '
-        'AbouyToolStripMenuItem
+        'AboutToolStripMenuItem
         '
-        Me.AbouyToolStripMenuItem.Name = "AbouyToolStripMenuItem"
-        Me.AbouyToolStripMenuItem.Size = New System.Drawing.Size(160, 22)
-        Me.AbouyToolStripMenuItem.Text = "&About"
+        Me.AboutToolStripMenuItem.Name = "AboutToolStripMenuItem"
+        Me.AboutToolStripMenuItem.Size = New System.Drawing.Size(160, 22)
+        Me.AboutToolStripMenuItem.Text = "&About"
         '
         'ExitToolStripMenuItem
         '
@@ -136,6 +136,6 @@ Partial Class frmMain
     Friend WithEvents labelStatus As System.Windows.Forms.Label
     Friend WithEvents TCPServer As Dart.PowerTCP.Sockets.Server
     Friend WithEvents OnLineManualToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
-    Friend WithEvents AbouyToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents AboutToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
 
 End Class

@@ -66,10 +66,6 @@ Public Class frmMain
     Private Sub StartServer()
         Dim Config As New AppConfig
 
-        Dim DT1Packets As New DataSet
-        Dim DT2Accounts As New DataSet
-        Dim DT3Proxy As New DataSet
-
         'load settings
         Config.GetSettings()
 
@@ -109,8 +105,8 @@ Public Class frmMain
     ''' the exchange with no reply.
     ''' </summary>
     Private Sub TCPServer_Connection(ByVal sender As Object, ByVal e As Dart.PowerTCP.Sockets.ConnectionEventArgs) Handles TCPServer.Connection
-        Dim XMLStreamData As String
-        Dim XMLResult As String
+        Dim RequestStr As String
+        Dim ResultStr As String
         Dim PaymentController As New handleClient
         Dim LogActivity As Boolean
 
@@ -120,9 +116,9 @@ Public Class frmMain
         'transaction logic
         Try
             If e.Tcp.Connected Then
-                XMLStreamData = e.Tcp.Receive.ToString()
-                XMLResult = PaymentController.ProcessClient(XMLStreamData, LogActivity)
-                e.Tcp.Send(XMLResult)
+                RequestStr = e.Tcp.Receive.ToString()
+                ResultStr = PaymentController.ProcessClient(RequestStr, LogActivity)
+                e.Tcp.Send(ResultStr)
             End If
         Catch ex As Exception
 
@@ -141,7 +137,7 @@ Public Class frmMain
 
     End Sub
 
-    Private Sub AbouyToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles AbouyToolStripMenuItem.Click
+    Private Sub AboutToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles AboutToolStripMenuItem.Click
         AboutSolnoRen.ShowDialog()
 
     End Sub

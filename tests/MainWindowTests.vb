@@ -64,7 +64,7 @@ Public Class MainWindowTests
                 If Shown IsNot Nothing Then Shown.buttonOK.PerformClick()
             End Sub
         Closer.Start()
-        Main.AbouyToolStripMenuItem.PerformClick()
+        Main.AboutToolStripMenuItem.PerformClick()
         Closer.Stop()
         Main.Close()
 
