@@ -9,7 +9,6 @@ Public Class handleClient
     Dim PPIDataSet As New DataSet
     Dim PiConnectDataSet As New DataSet
     Dim ChargeItProDataSet As New DataSet
-    Dim iLoop As Integer
     ReadOnly PIURL As String = System.Configuration.ConfigurationManager.AppSettings("PIURL")
     Const DQ As String = """"
 
@@ -150,7 +149,7 @@ Public Class handleClient
         TerminalId = "10000"
         AppConfig.GetPPIDataSet(PPIDataSet)
         For i = 0 To PPIDataSet.Tables(0).Rows.Count - 1
-            If StrComp(DPAction, PPIDataSet.Tables(0).Rows(i).Item(0).TrimEnd, 1) = 0 Then
+            If StrComp(DPAction, PPIDataSet.Tables(0).Rows(i).Item(0).TrimEnd, CompareMethod.Text) = 0 Then
                 InvoiceNumber = PPIDataSet.Tables(0).Rows(i).Item(1)
                 ' When searching, Set to 10000 if blank
                 TerminalId = PPIDataSet.Tables(0).Rows(i).Item(2)
@@ -526,7 +525,7 @@ Public Class handleClient
         TerminalId = "10000"
         AppConfig.GetPiConnectDataSet(PiConnectDataSet)
         For i = 0 To PiConnectDataSet.Tables(0).Rows.Count - 1
-            If StrComp(DPAction, PiConnectDataSet.Tables(0).Rows(i).Item(0).TrimEnd, 1) = 0 Then
+            If StrComp(DPAction, PiConnectDataSet.Tables(0).Rows(i).Item(0).TrimEnd, CompareMethod.Text) = 0 Then
                 AccountKey = PiConnectDataSet.Tables(0).Rows(i).Item(1)
                 SerialNumber = PiConnectDataSet.Tables(0).Rows(i).Item(2)
                 TerminalId = PiConnectDataSet.Tables(0).Rows(i).Item(3)
@@ -854,17 +853,15 @@ Public Class handleClient
     Function GetEMVStatus(ByVal PTK As String, ByVal LogStatus As Boolean) As String
         Dim ResponseStr As String
         Dim RequestStr As String
-        Dim MessageStr As String
         RequestStr = PIURL + "hpf/actions?action=status&ptk=" + PTK
         Try
             ResponseStr = SendJSONGet(RequestStr)
         Catch ex As Exception
             ResponseStr = "cancelled"
         End Try
-        MessageStr = ResponseStr
         WriteLog(RequestStr, ResponseStr)
 
-        GetEMVStatus = MessageStr
+        GetEMVStatus = ResponseStr
 
     End Function
 
@@ -949,7 +946,6 @@ Public Class handleClient
 
     Function SendJSONGet(ByVal URL As String) As String
         Dim postresponse As HttpWebResponse
-        Dim encoding As New System.Text.UTF8Encoding()
 
         Dim postReq As HttpWebRequest = HttpWebRequest.Create(URL)
         postReq.Method = "GET"
@@ -975,7 +971,7 @@ Public Class handleClient
     End Function
 
 
-    Function WriteLog(ByVal RequestStr As String, ByVal ResponseStr As String) As Integer
+    Sub WriteLog(ByVal RequestStr As String, ByVal ResponseStr As String)
         ' The using statement automatically flushes AND CLOSES the stream and calls 
         ' IDisposable.Dispose on the stream object.
         ' NOTE: do not use FileStream for logging since it will 
@@ -989,7 +985,7 @@ Public Class handleClient
             w.Flush()
             w.Close()
         End Using
-    End Function
+    End Sub
 
     Function ProcessChargeItPro(ByVal MessageStr As String, ByVal LogStatus As Boolean) As String
         Dim DPAction, AccountNumber, ExpirationMonth, ExpirationYear, TransactionType As String
@@ -1055,7 +1051,7 @@ Public Class handleClient
         TerminalId = "10000"
         AppConfig.GetPPIDataSet(PPIDataSet)
         For i = 0 To PPIDataSet.Tables(0).Rows.Count - 1
-            If StrComp(DPAction, PPIDataSet.Tables(0).Rows(i).Item(0).TrimEnd, 1) = 0 Then
+            If StrComp(DPAction, PPIDataSet.Tables(0).Rows(i).Item(0).TrimEnd, CompareMethod.Text) = 0 Then
                 InvoiceNumber = PPIDataSet.Tables(0).Rows(i).Item(1)
                 ' When searching, Set to 10000 if blank
                 TerminalId = PPIDataSet.Tables(0).Rows(i).Item(2)
@@ -1427,7 +1423,7 @@ Public Class handleClient
 
     Function DPCrypt(ByVal MessageStr As String) As String
         Dim i As Integer
-        Dim X As String
+        Dim X As Integer
         For i = 1 To MessageStr.Length
             X = Asc(Mid(MessageStr, i, 1)) + 1
             Mid(MessageStr, i, 1) = Chr(X)
@@ -1437,7 +1433,7 @@ Public Class handleClient
 
     Function DPDecrypt(ByVal MessageStr As String) As String
         Dim i As Integer
-        Dim X As String
+        Dim X As Integer
         For i = 1 To MessageStr.Length
             X = Asc(Mid(MessageStr, i, 1)) - 1
             Mid(MessageStr, i, 1) = Chr(X)
