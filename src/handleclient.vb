@@ -94,13 +94,13 @@ Public Class handleClient
         Dim i As Integer
         Dim TransactionCode As Integer
         Dim AppConfig As New SolnoRen.AppConfig
-        Dim InvoiceNumber As String
-        Dim [ParamArray]() As String = New String(20) {}
+        Dim AccountToken As String
+        Dim ImportCardFields() As String = New String(20) {}
         Dim PPITransactionType As String
         Dim ResultStr, ResultCode, RefNumber, OrderID, ResultMsg, AVSResult, CVVResult As String
-        Dim FirstName As Integer
+        Dim SpacePosition As Integer
         Dim LastCharStr As String
-        Dim SecondRequest As Boolean
+        Dim WebTransaction As Boolean
         Dim TerminalId As String
 
         ' Get Transaction information
@@ -142,15 +142,15 @@ Public Class handleClient
         ' If extracted field is longer than 8 digits, shorten it to 8
         If ReferenceNo.Length > 8 Then ReferenceNo = ReferenceNo.Substring(0, 8)
 
-        If ImportCardData.Length > 0 Then [ParamArray] = ImportCardData.Split("|"c)
+        If ImportCardData.Length > 0 Then ImportCardFields = ImportCardData.Split("|"c)
         ' Process Payment Innovators PayMover Transactions
         ' Search for TerminalId based on credit card type
-        InvoiceNumber = ""
+        AccountToken = ""
         TerminalId = "10000"
         AppConfig.GetPPIDataSet(PPIDataSet)
         For i = 0 To PPIDataSet.Tables(0).Rows.Count - 1
             If StrComp(DPAction, PPIDataSet.Tables(0).Rows(i).Item(0).TrimEnd, CompareMethod.Text) = 0 Then
-                InvoiceNumber = PPIDataSet.Tables(0).Rows(i).Item(1)
+                AccountToken = PPIDataSet.Tables(0).Rows(i).Item(1)
                 ' When searching, Set to 10000 if blank
                 TerminalId = PPIDataSet.Tables(0).Rows(i).Item(2)
                 If TerminalId.Length = 0 Then TerminalId = "10000"
@@ -243,13 +243,13 @@ Public Class handleClient
                         ' If previous CardSave request, set track1 data
                         oRequest.setTrack1(Track2)
                     Else
-                        oRequest.setTrack1([ParamArray](1))
-                        oRequest.setTrack2([ParamArray](2))
+                        oRequest.setTrack1(ImportCardFields(1))
+                        oRequest.setTrack2(ImportCardFields(2))
                         ' Set Unencrypted Data
-                        oRequest.setMagneticSignatureStatus([ParamArray](4))
-                        oRequest.setMagneticSignature([ParamArray](5))
-                        oRequest.setMSRKeySerialNumber([ParamArray](8))
-                        oRequest.setMSRDeviceSerialNumber([ParamArray](6))
+                        oRequest.setMagneticSignatureStatus(ImportCardFields(4))
+                        oRequest.setMagneticSignature(ImportCardFields(5))
+                        oRequest.setMSRKeySerialNumber(ImportCardFields(8))
+                        oRequest.setMSRDeviceSerialNumber(ImportCardFields(6))
                         oRequest.setMSREncryptionType("MAGENSA_V5")
                     End If
                     oRequest.setIndustry("RETAIL")
@@ -277,7 +277,7 @@ Public Class handleClient
                 If PayerIdentifier.Length > 0 Then oRequest.setPayerIdentifier(PayerIdentifier)
                 If SPAN.Length > 0 Then oRequest.setSecurePrimaryAccountNumber(SPAN)
 
-                Dim pResponse As Object = oClient.doTransaction(oRequest, InvoiceNumber)
+                Dim pResponse As Object = oClient.doTransaction(oRequest, AccountToken)
 
                 PayerIdentifier = ""
                 If pResponse.getResponseCode() = "1" Then
@@ -292,16 +292,16 @@ Public Class handleClient
                         oRequest2.setCartridgeType("Northwind 7.4")
                         oRequest2.setChargeType("VOID")
                         oRequest2.setOrderId(TerminalId)
-                        Paygateway.TransactionClient.doTransaction(oRequest2, InvoiceNumber)
+                        Paygateway.TransactionClient.doTransaction(oRequest2, AccountToken)
 
                     ElseIf StrComp(PPITransactionType, "VOID") = 0 Then
                         ' Void Verification Request
                         oRequest.setChargeType("QUERY_PAYMENT")
-                        pResponse = oClient.doTransaction(oRequest, InvoiceNumber)
+                        pResponse = oClient.doTransaction(oRequest, AccountToken)
                         If StrComp(pResponse.getState(), "PAYMENT_APPROVED") = 0 Then
                             ' Was the transaction ever batched to the Gateway?
                             oRequest.setChargeType("VOID")
-                            pResponse = oClient.doTransaction(oRequest, InvoiceNumber)
+                            pResponse = oClient.doTransaction(oRequest, AccountToken)
                             ResultCode = "approved"
                         Else
                             ResultCode = "not approved"
@@ -362,10 +362,10 @@ Public Class handleClient
                 oRequest.setAccountNumber(AccountNumber)
                 If StrComp(ExpirationMonth, "Y") = 0 Then
                     oRequest.setAccountClass(Paygateway.AchRequest.ACCOUNT_CLASS_PERSONAL)
-                    FirstName = InStr(LastName, " ")
-                    If FirstName > 0 Then
-                        oRequest.setBillFirstName(Mid(LastName, 1, FirstName - 1))
-                        oRequest.setBillLastName(Mid(LastName, FirstName + 1, LastName.Length))
+                    SpacePosition = InStr(LastName, " ")
+                    If SpacePosition > 0 Then
+                        oRequest.setBillFirstName(Mid(LastName, 1, SpacePosition - 1))
+                        oRequest.setBillLastName(Mid(LastName, SpacePosition + 1, LastName.Length))
                     Else
                         oRequest.setBillLastName(LastName)
                     End If
@@ -373,12 +373,12 @@ Public Class handleClient
                     oRequest.setAccountClass(Paygateway.AchRequest.ACCOUNT_CLASS_CORPORATE)
                     oRequest.setBillCompany(LastName)
                 End If
-                SecondRequest = False
+                WebTransaction = False
 
                 If BankCode.Length > 1 Then
                     LastCharStr = Mid(BankCode, 2, 1)
                     If StrComp(LastCharStr, "M") = 0 Then
-                        SecondRequest = True
+                        WebTransaction = True
                     End If
                     BankCode = Mid(BankCode, 1, 1)
                 End If
@@ -405,12 +405,12 @@ Public Class handleClient
                 oRequest.setInvoiceNumber(TerminalId)
                 oRequest.setRoutingNumber(Track2)
 
-                If SecondRequest = False Then
+                If WebTransaction = False Then
                     oRequest.setTransactionConditionCode(Paygateway.AchRequest.TCC_ACH_PREARRANGED_PAYMENT_AND_DEPOSIT)
                 Else
                     oRequest.setTransactionConditionCode(Paygateway.AchRequest.TCC_ACH_WEB)
                 End If
-                Dim pResponse As Object = oClient.doTransaction(oRequest, InvoiceNumber)
+                Dim pResponse As Object = oClient.doTransaction(oRequest, AccountToken)
                 If pResponse.getResponseCode() = "1" Then
                     ' SolnoRen51 Initiate Transfer
                     ResultCode = "approved"
@@ -467,14 +467,14 @@ Public Class handleClient
         Dim i As Integer
         Dim TransactionCode As Integer
         Dim AppConfig As New SolnoRen.AppConfig
-        Dim [ParamArray]() As String = New String(20) {}
+        Dim ImportCardFields() As String = New String(20) {}
         Dim PiTransactionType As String
         Dim PiResult As String
         Dim ResultStr, ResultCode, RefNumber, OrderID, AVSResult, CVVResult As String
-        Dim FirstName As Integer
+        Dim SpacePosition As Integer
         Dim ConfirmationNumber As String
         Dim TerminalId As String
-        Dim StoredInvoiceNumber As String
+        Dim SPAN As String
 
         ' Get Transaction information
         DPAction = DPGetResult(MessageStr, 0)
@@ -516,7 +516,7 @@ Public Class handleClient
         ' If extracted field is longer than 8 digits, shorten it to 8
         If ReferenceNo.Length > 8 Then ReferenceNo = ReferenceNo.Substring(0, 8)
 
-        If ImportCardData.Length > 0 Then [ParamArray] = ImportCardData.Split("|"c)
+        If ImportCardData.Length > 0 Then ImportCardFields = ImportCardData.Split("|"c)
         ConfirmationNumber = TrimField(ConfirmationNumber)
         ' Process PiConnect Transactions
         ' Search for AccountKey and SerialNumber based on the action name
@@ -593,7 +593,7 @@ Public Class handleClient
         If StrComp(Mid(AccountNumber, 1, 9), "ENCRYPTED") = 0 Then
             ManagePayerData = True
             PayerIdentifier = ImportCardData
-            StoredInvoiceNumber = Mid(AccountNumber, 10, 4)
+            SPAN = Mid(AccountNumber, 10, 4)
             ImportCardData = ""
             AccountNumber = ""
         End If
@@ -794,10 +794,10 @@ Public Class handleClient
                 JSONRequest = JSONRequest + DQ + "amount" + DQ + ":" + DQ + Amount + DQ + ","
                 JSONRequest = JSONRequest + DQ + "ticketid" + DQ + ":" + DQ + TerminalId + DQ + ","
                 JSONRequest = JSONRequest + DQ + "paysource" + DQ + ":" + DQ + "PPD" + DQ + ","
-                FirstName = InStr(LastName, " ")
-                If FirstName > 0 Then
-                    JSONRequest = JSONRequest + DQ + "firstname" + DQ + ":" + DQ + Mid(LastName, 1, FirstName - 1) + DQ + ","
-                    JSONRequest = JSONRequest + DQ + "lastname" + DQ + ":" + DQ + Mid(LastName, FirstName + 1, LastName.Length) + DQ + ","
+                SpacePosition = InStr(LastName, " ")
+                If SpacePosition > 0 Then
+                    JSONRequest = JSONRequest + DQ + "firstname" + DQ + ":" + DQ + Mid(LastName, 1, SpacePosition - 1) + DQ + ","
+                    JSONRequest = JSONRequest + DQ + "lastname" + DQ + ":" + DQ + Mid(LastName, SpacePosition + 1, LastName.Length) + DQ + ","
                 Else
                     JSONRequest = JSONRequest + DQ + "lastname" + DQ + ":" + DQ + LastName + DQ + ","
                 End If
@@ -995,13 +995,13 @@ Public Class handleClient
         Dim i As Integer
         Dim TransactionCode As Integer
         Dim AppConfig As New SolnoRen.AppConfig
-        Dim InvoiceNumber As String
-        Dim [ParamArray]() As String = New String(20) {}
+        Dim AccountToken As String
+        Dim ImportCardFields() As String = New String(20) {}
         Dim PPITransactionType As String
         Dim ResultStr, ResultCode, RefNumber, OrderID, ResultMsg, AVSResult, CVVResult As String
-        Dim FirstName As Integer
+        Dim SpacePosition As Integer
         Dim LastCharStr As String
-        Dim SecondRequest As Boolean
+        Dim WebTransaction As Boolean
         Dim TerminalId As String
 
         ' Get Transaction information
@@ -1043,16 +1043,16 @@ Public Class handleClient
         ' If extracted field is longer than 8 digits, shorten it to 8
         If ReferenceNo.Length > 8 Then ReferenceNo = ReferenceNo.Substring(0, 8)
 
-        If ImportCardData.Length > 0 Then [ParamArray] = ImportCardData.Split("|"c)
+        If ImportCardData.Length > 0 Then ImportCardFields = ImportCardData.Split("|"c)
 
         ' Process ChargeItPro PayMover Transactions
         ' Search for TerminalId based on credit card type
-        InvoiceNumber = ""
+        AccountToken = ""
         TerminalId = "10000"
         AppConfig.GetPPIDataSet(PPIDataSet)
         For i = 0 To PPIDataSet.Tables(0).Rows.Count - 1
             If StrComp(DPAction, PPIDataSet.Tables(0).Rows(i).Item(0).TrimEnd, CompareMethod.Text) = 0 Then
-                InvoiceNumber = PPIDataSet.Tables(0).Rows(i).Item(1)
+                AccountToken = PPIDataSet.Tables(0).Rows(i).Item(1)
                 ' When searching, Set to 10000 if blank
                 TerminalId = PPIDataSet.Tables(0).Rows(i).Item(2)
                 If TerminalId.Length = 0 Then TerminalId = "10000"
@@ -1145,13 +1145,13 @@ Public Class handleClient
                         ' If previous CardSave request, set track1 data
                         oRequest.setTrack1(Track2)
                     Else
-                        oRequest.setTrack1([ParamArray](1))
-                        oRequest.setTrack2([ParamArray](2))
+                        oRequest.setTrack1(ImportCardFields(1))
+                        oRequest.setTrack2(ImportCardFields(2))
                         ' Set Unencrypted Data
-                        oRequest.setMagneticSignatureStatus([ParamArray](4))
-                        oRequest.setMagneticSignature([ParamArray](5))
-                        oRequest.setMSRKeySerialNumber([ParamArray](8))
-                        oRequest.setMSRDeviceSerialNumber([ParamArray](6))
+                        oRequest.setMagneticSignatureStatus(ImportCardFields(4))
+                        oRequest.setMagneticSignature(ImportCardFields(5))
+                        oRequest.setMSRKeySerialNumber(ImportCardFields(8))
+                        oRequest.setMSRDeviceSerialNumber(ImportCardFields(6))
                         oRequest.setMSREncryptionType("MAGENSA_V5")
                     End If
                     oRequest.setIndustry("RETAIL")
@@ -1179,7 +1179,7 @@ Public Class handleClient
                 If PayerIdentifier.Length > 0 Then oRequest.setPayerIdentifier(PayerIdentifier)
                 If SPAN.Length > 0 Then oRequest.setSecurePrimaryAccountNumber(SPAN)
 
-                Dim pResponse As Object = oClient.doTransaction(oRequest, InvoiceNumber)
+                Dim pResponse As Object = oClient.doTransaction(oRequest, AccountToken)
 
                 PayerIdentifier = ""
                 If pResponse.getResponseCode() = "1" Then
@@ -1194,16 +1194,16 @@ Public Class handleClient
                         oRequest2.setCartridgeType("Northwind 7.4")
                         oRequest2.setChargeType("VOID")
                         oRequest2.setOrderId(TerminalId)
-                        Paygateway.TransactionClient.doTransaction(oRequest2, InvoiceNumber)
+                        Paygateway.TransactionClient.doTransaction(oRequest2, AccountToken)
 
                     ElseIf StrComp(PPITransactionType, "VOID") = 0 Then
                         ' Void Verification Request
                         oRequest.setChargeType("QUERY_PAYMENT")
-                        pResponse = oClient.doTransaction(oRequest, InvoiceNumber)
+                        pResponse = oClient.doTransaction(oRequest, AccountToken)
                         If StrComp(pResponse.getState(), "PAYMENT_APPROVED") = 0 Then
                             ' Was the transaction ever batched to the Gateway?
                             oRequest.setChargeType("VOID")
-                            pResponse = oClient.doTransaction(oRequest, InvoiceNumber)
+                            pResponse = oClient.doTransaction(oRequest, AccountToken)
                             ResultCode = "approved"
                         Else
                             ResultCode = "not approved"
@@ -1274,10 +1274,10 @@ Public Class handleClient
                 oRequest.setAccountNumber(AccountNumber)
                 If StrComp(ExpirationMonth, "Y") = 0 Then
                     oRequest.setAccountClass(Paygateway.AchRequest.ACCOUNT_CLASS_PERSONAL)
-                    FirstName = InStr(LastName, " ")
-                    If FirstName > 0 Then
-                        oRequest.setBillFirstName(Mid(LastName, 1, FirstName - 1))
-                        oRequest.setBillLastName(Mid(LastName, FirstName + 1, LastName.Length))
+                    SpacePosition = InStr(LastName, " ")
+                    If SpacePosition > 0 Then
+                        oRequest.setBillFirstName(Mid(LastName, 1, SpacePosition - 1))
+                        oRequest.setBillLastName(Mid(LastName, SpacePosition + 1, LastName.Length))
                     Else
                         oRequest.setBillLastName(LastName)
                     End If
@@ -1285,12 +1285,12 @@ Public Class handleClient
                     oRequest.setAccountClass(Paygateway.AchRequest.ACCOUNT_CLASS_CORPORATE)
                     oRequest.setBillCompany(LastName)
                 End If
-                SecondRequest = False
+                WebTransaction = False
 
                 If BankCode.Length > 1 Then
                     LastCharStr = Mid(BankCode, 2, 1)
                     If StrComp(LastCharStr, "M") = 0 Then
-                        SecondRequest = True
+                        WebTransaction = True
                     End If
                     BankCode = Mid(BankCode, 1, 1)
                 End If
@@ -1317,12 +1317,12 @@ Public Class handleClient
                 oRequest.setInvoiceNumber(TerminalId)
                 oRequest.setRoutingNumber(Track2)
 
-                If SecondRequest = False Then
+                If WebTransaction = False Then
                     oRequest.setTransactionConditionCode(Paygateway.AchRequest.TCC_ACH_PREARRANGED_PAYMENT_AND_DEPOSIT)
                 Else
                     oRequest.setTransactionConditionCode(Paygateway.AchRequest.TCC_ACH_WEB)
                 End If
-                Dim pResponse As Object = oClient.doTransaction(oRequest, InvoiceNumber)
+                Dim pResponse As Object = oClient.doTransaction(oRequest, AccountToken)
                 If pResponse.getResponseCode() = "1" Then
                     ' SolnoRen51 Initiate Transfer
                     ResultCode = "approved"
@@ -1411,10 +1411,10 @@ Public Class handleClient
 
     Function DPGetResult(ByVal ResponseStr As String, ByVal ParamNum As Integer) As String
 
-        Dim [ParamArray]() As String
-        [ParamArray] = ResponseStr.Split("~"c)
-        If ParamNum <= ([ParamArray].Length - 1) Then
-            DPGetResult = [ParamArray](ParamNum)
+        Dim Fields() As String
+        Fields = ResponseStr.Split("~"c)
+        If ParamNum <= (Fields.Length - 1) Then
+            DPGetResult = Fields(ParamNum)
         Else
             DPGetResult = ""
         End If
