@@ -101,7 +101,7 @@ Public Class handleClient
         Dim SpacePosition As Integer
         Dim LastCharStr As String
         Dim WebTransaction As Boolean
-        Dim TerminalId As String
+        Dim TransID As String
 
         ' Get Transaction information
         DPAction = DPGetResult(MessageStr, 0)
@@ -144,19 +144,19 @@ Public Class handleClient
 
         If ImportCardData.Length > 0 Then ImportCardFields = ImportCardData.Split("|"c)
         ' Process Payment Innovators PayMover Transactions
-        ' Search for TerminalId based on credit card type
+        ' Search for TransID based on credit card type
         AccountToken = ""
-        TerminalId = "10000"
+        TransID = "10000"
         AppConfig.GetPPIDataSet(PPIDataSet)
         For i = 0 To PPIDataSet.Tables(0).Rows.Count - 1
             If StrComp(DPAction, PPIDataSet.Tables(0).Rows(i).Item(0).TrimEnd, CompareMethod.Text) = 0 Then
                 AccountToken = PPIDataSet.Tables(0).Rows(i).Item(1)
                 ' When searching, Set to 10000 if blank
-                TerminalId = PPIDataSet.Tables(0).Rows(i).Item(2)
-                If TerminalId.Length = 0 Then TerminalId = "10000"
-                ' Increment TerminalId
-                TerminalId = Convert.ToString(Convert.ToInt32(TerminalId) + 1)
-                PPIDataSet.Tables(0).Rows(i).Item(2) = TerminalId
+                TransID = PPIDataSet.Tables(0).Rows(i).Item(2)
+                If TransID.Length = 0 Then TransID = "10000"
+                ' Increment TransID
+                TransID = Convert.ToString(Convert.ToInt32(TransID) + 1)
+                PPIDataSet.Tables(0).Rows(i).Item(2) = TransID
                 AppConfig.SavePPIDataSet(PPIDataSet)
             End If
         Next
@@ -232,8 +232,8 @@ Public Class handleClient
                 oRequest.setChargeTotal(Amount)
                 oRequest.setExpireMonth(Mid(ExpirationMonth, 1, 2))
                 oRequest.setExpireYear("20" + Mid(ExpirationMonth, 3, 2))
-                ' Set unique TerminalId based on credit card type
-                oRequest.setOrderId(TerminalId)
+                ' Set unique TransID based on credit card type
+                oRequest.setOrderId(TransID)
                 oRequest.setBillAddressOne(Address)
                 oRequest.setBillPostalCode(Zip)
                 oRequest.setBillLastName(LastName)
@@ -291,7 +291,7 @@ Public Class handleClient
                         Dim oRequest2 As New Paygateway.CreditCardRequest
                         oRequest2.setCartridgeType("Northwind 7.4")
                         oRequest2.setChargeType("VOID")
-                        oRequest2.setOrderId(TerminalId)
+                        oRequest2.setOrderId(TransID)
                         Paygateway.TransactionClient.doTransaction(oRequest2, AccountToken)
 
                     ElseIf StrComp(PPITransactionType, "VOID") = 0 Then
@@ -355,7 +355,7 @@ Public Class handleClient
                 oRequest.setCartridgeType("Northwind 7.4")
                 oRequest.setChargeType(PPITransactionType)
                 oRequest.setChargeTotal(Amount)
-                oRequest.setOrderId(TerminalId)
+                oRequest.setOrderId(TransID)
                 oRequest.setBillAddressOne(Address)
                 oRequest.setBillPostalCode(Zip)
                 oRequest.setBillLastName(LastName)
@@ -391,18 +391,18 @@ Public Class handleClient
                 End If
 
                 oRequest.setCurrency("USD")
-                oRequest.setOrderId(TerminalId)
+                oRequest.setOrderId(TransID)
                 If StrComp(PPITransactionType, "VOID") = 0 Then
                     oRequest.setReferenceId(ReferenceNo)
                 Else
                     If StrComp(PPITransactionType, "QUERY") = 0 Then
                         oRequest.setReferenceId(ReferenceNo)
                     Else
-                        oRequest.setReferenceId(TerminalId)
+                        oRequest.setReferenceId(TransID)
                     End If
                 End If
 
-                oRequest.setInvoiceNumber(TerminalId)
+                oRequest.setInvoiceNumber(TransID)
                 oRequest.setRoutingNumber(Track2)
 
                 If WebTransaction = False Then
@@ -473,7 +473,7 @@ Public Class handleClient
         Dim ResultStr, ResultCode, RefNumber, OrderID, AVSResult, CVVResult As String
         Dim SpacePosition As Integer
         Dim ConfirmationNumber As String
-        Dim TerminalId As String
+        Dim TransID As String
         Dim SPAN As String
 
         ' Get Transaction information
@@ -522,18 +522,18 @@ Public Class handleClient
         ' Search for AccountKey and SerialNumber based on the action name
         AccountKey = ""
         SerialNumber = ""
-        TerminalId = "10000"
+        TransID = "10000"
         AppConfig.GetPiConnectDataSet(PiConnectDataSet)
         For i = 0 To PiConnectDataSet.Tables(0).Rows.Count - 1
             If StrComp(DPAction, PiConnectDataSet.Tables(0).Rows(i).Item(0).TrimEnd, CompareMethod.Text) = 0 Then
                 AccountKey = PiConnectDataSet.Tables(0).Rows(i).Item(1)
                 SerialNumber = PiConnectDataSet.Tables(0).Rows(i).Item(2)
-                TerminalId = PiConnectDataSet.Tables(0).Rows(i).Item(3)
-                ' When searching by TerminalId, 
-                ' Set TerminalId to "10000" if previously blank and increment, like PPI
-                If TerminalId.Length = 0 Then TerminalId = "10000"
-                TerminalId = Convert.ToString(Convert.ToInt32(TerminalId) + 1)
-                PiConnectDataSet.Tables(0).Rows(i).Item(3) = TerminalId
+                TransID = PiConnectDataSet.Tables(0).Rows(i).Item(3)
+                ' When searching by TransID, 
+                ' Set TransID to "10000" if previously blank and increment, like PPI
+                If TransID.Length = 0 Then TransID = "10000"
+                TransID = Convert.ToString(Convert.ToInt32(TransID) + 1)
+                PiConnectDataSet.Tables(0).Rows(i).Item(3) = TransID
                 AppConfig.SavePiConnectDataSet(PiConnectDataSet)
 
             End If
@@ -627,7 +627,7 @@ Public Class handleClient
                 End If
                 JSONRequest = JSONRequest + DQ + "paysource" + DQ + ":" + DQ + "PHONE" + DQ + ","
                 JSONRequest = JSONRequest + DQ + "amount" + DQ + ":" + DQ + Amount + DQ + ","
-                JSONRequest = JSONRequest + DQ + "ticketid" + DQ + ":" + DQ + TerminalId + DQ + ","
+                JSONRequest = JSONRequest + DQ + "ticketid" + DQ + ":" + DQ + TransID + DQ + ","
                 JSONRequest = JSONRequest + DQ + "userid" + DQ + ":" + DQ + "Northwind" + DQ + ","
                 JSONRequest = JSONRequest + DQ + "address" + DQ + ":" + DQ + Address + DQ + ","
                 JSONRequest = JSONRequest + DQ + "zip" + DQ + ":" + DQ + Zip + DQ + ","
@@ -724,7 +724,7 @@ Public Class handleClient
                 JSONRequest = JSONRequest + DQ + "omni" + DQ + ":" + DQ + "no" + DQ + ","
                 JSONRequest = JSONRequest + DQ + "paysource" + DQ + ":" + DQ + "PHONE" + DQ + ","
                 JSONRequest = JSONRequest + DQ + "amount" + DQ + ":" + DQ + "0.00" + DQ + ","
-                JSONRequest = JSONRequest + DQ + "ticketid" + DQ + ":" + DQ + TerminalId + DQ + ","
+                JSONRequest = JSONRequest + DQ + "ticketid" + DQ + ":" + DQ + TransID + DQ + ","
                 JSONRequest = JSONRequest + DQ + "userid" + DQ + ":" + DQ + "Northwind" + DQ + ","
                 JSONRequest = JSONRequest + DQ + "address" + DQ + ":" + DQ + Address + DQ + ","
                 JSONRequest = JSONRequest + DQ + "zip" + DQ + ":" + DQ + Zip + DQ + ","
@@ -792,7 +792,7 @@ Public Class handleClient
                     JSONRequest = JSONRequest + DQ + "checktype" + DQ + ":" + DQ + "Checking" + DQ + ","
                 End If
                 JSONRequest = JSONRequest + DQ + "amount" + DQ + ":" + DQ + Amount + DQ + ","
-                JSONRequest = JSONRequest + DQ + "ticketid" + DQ + ":" + DQ + TerminalId + DQ + ","
+                JSONRequest = JSONRequest + DQ + "ticketid" + DQ + ":" + DQ + TransID + DQ + ","
                 JSONRequest = JSONRequest + DQ + "paysource" + DQ + ":" + DQ + "PPD" + DQ + ","
                 SpacePosition = InStr(LastName, " ")
                 If SpacePosition > 0 Then
@@ -810,7 +810,7 @@ Public Class handleClient
                 If StrComp(PiResult, "true") = 0 Then
                     ResultCode = "approved"
                     RefNumber = GetJSONResult(JSONResult, "AuthCode")
-                    If Len(RefNumber) = 0 Then RefNumber = TerminalId
+                    If Len(RefNumber) = 0 Then RefNumber = TransID
                     OrderID = GetJSONResult(JSONResult, "UniqueID")
                 Else
                     ResultCode = "not approved"
@@ -1002,7 +1002,7 @@ Public Class handleClient
         Dim SpacePosition As Integer
         Dim LastCharStr As String
         Dim WebTransaction As Boolean
-        Dim TerminalId As String
+        Dim TransID As String
 
         ' Get Transaction information
         DPAction = DPGetResult(MessageStr, 0)
@@ -1046,19 +1046,19 @@ Public Class handleClient
         If ImportCardData.Length > 0 Then ImportCardFields = ImportCardData.Split("|"c)
 
         ' Process ChargeItPro PayMover Transactions
-        ' Search for TerminalId based on credit card type
+        ' Search for TransID based on credit card type
         AccountToken = ""
-        TerminalId = "10000"
+        TransID = "10000"
         AppConfig.GetPPIDataSet(PPIDataSet)
         For i = 0 To PPIDataSet.Tables(0).Rows.Count - 1
             If StrComp(DPAction, PPIDataSet.Tables(0).Rows(i).Item(0).TrimEnd, CompareMethod.Text) = 0 Then
                 AccountToken = PPIDataSet.Tables(0).Rows(i).Item(1)
                 ' When searching, Set to 10000 if blank
-                TerminalId = PPIDataSet.Tables(0).Rows(i).Item(2)
-                If TerminalId.Length = 0 Then TerminalId = "10000"
-                ' Increment TerminalId
-                TerminalId = Convert.ToString(Convert.ToInt32(TerminalId) + 1)
-                PPIDataSet.Tables(0).Rows(i).Item(2) = TerminalId
+                TransID = PPIDataSet.Tables(0).Rows(i).Item(2)
+                If TransID.Length = 0 Then TransID = "10000"
+                ' Increment TransID
+                TransID = Convert.ToString(Convert.ToInt32(TransID) + 1)
+                PPIDataSet.Tables(0).Rows(i).Item(2) = TransID
                 AppConfig.SavePPIDataSet(PPIDataSet)
             End If
         Next
@@ -1134,8 +1134,8 @@ Public Class handleClient
                 oRequest.setChargeTotal(Amount)
                 oRequest.setExpireMonth(Mid(ExpirationMonth, 1, 2))
                 oRequest.setExpireYear("20" + Mid(ExpirationMonth, 3, 2))
-                ' Set unique TerminalId based on credit card type
-                oRequest.setOrderId(TerminalId)
+                ' Set unique TransID based on credit card type
+                oRequest.setOrderId(TransID)
                 oRequest.setBillAddressOne(Address)
                 oRequest.setBillPostalCode(Zip)
                 oRequest.setBillLastName(LastName)
@@ -1193,7 +1193,7 @@ Public Class handleClient
                         Dim oRequest2 As New Paygateway.CreditCardRequest
                         oRequest2.setCartridgeType("Northwind 7.4")
                         oRequest2.setChargeType("VOID")
-                        oRequest2.setOrderId(TerminalId)
+                        oRequest2.setOrderId(TransID)
                         Paygateway.TransactionClient.doTransaction(oRequest2, AccountToken)
 
                     ElseIf StrComp(PPITransactionType, "VOID") = 0 Then
@@ -1267,7 +1267,7 @@ Public Class handleClient
                 oRequest.setCartridgeType("Northwind 7.4")
                 oRequest.setChargeType(PPITransactionType)
                 oRequest.setChargeTotal(Amount)
-                oRequest.setOrderId(TerminalId)
+                oRequest.setOrderId(TransID)
                 oRequest.setBillAddressOne(Address)
                 oRequest.setBillPostalCode(Zip)
                 oRequest.setBillLastName(LastName)
@@ -1303,18 +1303,18 @@ Public Class handleClient
                 End If
 
                 oRequest.setCurrency("USD")
-                oRequest.setOrderId(TerminalId)
+                oRequest.setOrderId(TransID)
                 If StrComp(PPITransactionType, "VOID") = 0 Then
                     oRequest.setReferenceId(ReferenceNo)
                 Else
                     If StrComp(PPITransactionType, "QUERY") = 0 Then
                         oRequest.setReferenceId(ReferenceNo)
                     Else
-                        oRequest.setReferenceId(TerminalId)
+                        oRequest.setReferenceId(TransID)
                     End If
                 End If
 
-                oRequest.setInvoiceNumber(TerminalId)
+                oRequest.setInvoiceNumber(TransID)
                 oRequest.setRoutingNumber(Track2)
 
                 If WebTransaction = False Then
