@@ -6,7 +6,7 @@ Public Class MainWindowTests
         Dim Main As frmMain = ShowMain("Server Started")
 
         Assert.Equal({"PaymentGateway=Open Edge PayMover", "Portnumber=9600"}, File.ReadAllLines(BaseDir & "SolnoRen.ini"))
-        Connect()
+        Assert.Equal("no~~~~", SendTcp("EMV"))
 
         Main.Close()
         Assert.Throws(Of SocketException)(Sub() Connect())
